@@ -28,7 +28,7 @@ Module ResizedPhotos
     End Sub
 
     Private Sub EnsureContextMenuRegistered()
-        Dim exePath = Environment.ProcessPath
+        Dim exePath = Application.ExecutablePath
         If String.IsNullOrEmpty(exePath) Then Return
 
         ' The command string for the registry: path to EXE, then the clicked file path (%1)

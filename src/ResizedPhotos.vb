@@ -60,7 +60,7 @@ Module ResizedPhotos
 
     Public Sub Convert2JPG(OriginalFile As FileInfo)
         Dim NewFileName As String
-        NewFileName = OriginalFile.DirectoryName & "\" & OrganicaFiles.BaseName(OriginalFile) & ".jpg"
+        NewFileName = Path.Combine(OriginalFile.DirectoryName, OrganicaFiles.BaseName(OriginalFile) & ".jpg")
 
         ' Check if the file has a .webp or .avif extension
         Dim extension As String = OriginalFile.Extension.ToLower()

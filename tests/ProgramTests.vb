@@ -28,7 +28,7 @@ Public Class ProgramTests
         End Using
     End Sub
 
-    ''' <summary>Writes a 40x30 image in the format its name asks for, and gives its path.</summary>
+    ''' <summary>Writes a 40x30 image under that name in the given format, and gives its path.</summary>
     Private Function Sample(name As String, format As MagickFormat) As String
         Dim file = Path.Combine(Work, name)
         Using image = New MagickImage(MagickColors.Orange, 40, 30)

@@ -69,15 +69,16 @@ Module ResizedPhotos
         If extension = ".webp" OrElse extension = ".avif" Then
             ConvertWithMagick(OriginalFile.FullName, NewFileName)
         Else
-            Dim image As Image = Image.FromFile(OriginalFile.FullName)
-            Dim jpgEncoder As Imaging.ImageCodecInfo = GetEncoder(Imaging.ImageFormat.Jpeg)
-            Dim myEncoder As System.Drawing.Imaging.Encoder = Imaging.Encoder.Quality
-            Dim myEncoderParameters As Imaging.EncoderParameters = New Imaging.EncoderParameters(1)
-            ' The Long literal selects the 64-bit overload, the value type GDI+ expects for
-            ' Quality.
-            Dim myEncoderParameter As Imaging.EncoderParameter = New Imaging.EncoderParameter(myEncoder, 100L)
-            myEncoderParameters.Param(0) = myEncoderParameter
-            image.Save(NewFileName, jpgEncoder, myEncoderParameters)
+            Using image As Image = Image.FromFile(OriginalFile.FullName)
+                Dim jpgEncoder As Imaging.ImageCodecInfo = GetEncoder(Imaging.ImageFormat.Jpeg)
+                Dim myEncoder As System.Drawing.Imaging.Encoder = Imaging.Encoder.Quality
+                Dim myEncoderParameters As Imaging.EncoderParameters = New Imaging.EncoderParameters(1)
+                ' The Long literal selects the 64-bit overload, the value type GDI+ expects for
+                ' Quality.
+                Dim myEncoderParameter As Imaging.EncoderParameter = New Imaging.EncoderParameter(myEncoder, 100L)
+                myEncoderParameters.Param(0) = myEncoderParameter
+                image.Save(NewFileName, jpgEncoder, myEncoderParameters)
+            End Using
         End If
     End Sub
 
@@ -96,15 +97,16 @@ Module ResizedPhotos
     ''' This path writes quality 95, while the GDI+ path writes 100.
     ''' </summary>
     Public Sub ConvertWithMagick(inputFilePath As String, outputFilePath As String)
-        Dim image = New MagickImage(inputFilePath)
-        ' Set the output format to JPEG
-        image.Format = MagickFormat.Jpeg
+        Using image = New MagickImage(inputFilePath)
+            ' Set the output format to JPEG
+            image.Format = MagickFormat.Jpeg
 
-        ' Set the quality
-        image.Quality = 95
+            ' Set the quality
+            image.Quality = 95
 
-        ' Save the image
-        image.Write(outputFilePath)
+            ' Save the image
+            image.Write(outputFilePath)
+        End Using
     End Sub
 
 End Module
